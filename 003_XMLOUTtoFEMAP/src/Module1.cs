@@ -1,0 +1,373 @@
+using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
+using System;
+using System.Linq;
+using System.Xml.Linq;
+namespace XMLOUTtoFEMAP
+{
+    [StandardModule()]
+    sealed partial class Module1
+    {
+
+        private static string DNAME;
+        private static femap.model FE;
+
+        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining | System.Runtime.CompilerServices.MethodImplOptions.NoOptimization)]
+        [STAThread()]
+        public static void Main(string[] CmdArgs)
+        {
+            string DirName;
+            int SoP;
+            string Option1 = "";
+
+            int i, k;
+            string URL = "";
+
+            XNamespace ns = XNamespace.Get("");
+            XName FileName = ns.GetName("OUTFILE");
+            XName FileNO = ns.GetName("FNO");
+            XName T1 = ns.GetName("Time");
+            XName EOUT1 = ns.GetName("EOUT");
+            XName CRP = ns.GetName("クリープ解析");
+            XName ST = ns.GetName("解析ステージ");
+            XName EL = ns.GetName("部材番号");
+            XName ST_NO = ns.GetName("ST_NO");
+            XName XMLName = ns.GetName("XML");
+
+            k = -1;
+            i = -1;
+            foreach (string arg in CmdArgs)
+            {
+                if (arg.Trim() == "/out")
+                {
+                    // A free file number is reserved here and opened once the following argument
+                    // supplies the path; i stays -1 if "/out" is never given.
+                    i = FileSystem.FreeFile();
+                    k = 1;
+                }
+                else if (arg.Trim() == "/xml")
+                {
+                    k = 2;
+                }
+                else if (arg.Trim() == "/No_MSG")
+                {
+                    Option1 = "No_MSG";
+                }
+                else if (k == 1)
+                {
+                    DNAME = arg;
+                    FileSystem.FileOpen(i, DNAME, OpenMode.Input, OpenAccess.Default, OpenShare.Default, -1);
+                    k = -1;
+                }
+                else if (k == 2)
+                {
+                    URL = arg;
+                    k = -1;
+                }
+                else if (arg.Trim() == "/RUN8")
+                {
+                    k = 8;
+                }
+                else if (arg.Trim() == "/XMLtoNAS")
+                {
+                    k = 18;
+                }
+                else
+                {
+                    // Any other bare argument becomes the source path, so the last one given wins.
+                    URL = arg;
+                }
+            }
+            // Attaches to the FEMAP instance that is already running; every later step writes into
+            // its current model.
+            FE = (femap.model)Interaction.GetObject(null, "femap.model");
+            SoP = 0;
+            if (URL == "")
+            {
+                if (k == 18)
+                {
+                    var f = new System.Windows.Forms.OpenFileDialog();
+                    f.FileName = "default.xml";
+                    f.Filter = "XMLファイル(*.xml)|*.xml|すべてのファイル(*.*)|*.*";
+                    f.FilterIndex = 1;
+                    f.Title = "NastranデータとなるXMLファイルを選択してください";
+                    f.RestoreDirectory = true;
+                    f.CheckFileExists = true;
+                    f.CheckPathExists = true;
+                    if (f.ShowDialog() == System.Windows.Forms.DialogResult.OK)
+                    {
+                        URL = f.FileName;
+                        var r = System.Diagnostics.Process.Start(My.MyProject.Application.Info.DirectoryPath + @"\XMLtoNASTRAN.exe", "\"" + f.FileName + "\"");
+                        r.WaitForExit();
+                        r.Close();
+                    }
+                    else
+                    {
+                        // EndApp terminates the process, so nothing after a cancelled dialog runs.
+                        ProjectData.EndApp();
+                    }
+                }
+                else
+                {
+                    var d = new System.Windows.Forms.FolderBrowserDialog();
+                    d.Description = "結果の入ったフォルダを指定してください。";
+                    d.RootFolder = Environment.SpecialFolder.MyComputer;
+                    // Starts the browser at the model path minus ".mod", matching the folder name
+                    // expected for results, e.g. "c:\\run\\a.mod" becomes "c:\\run\\a".
+                    d.SelectedPath = FE.ModelName.ToLower().Replace(".mod", "");
+                    d.ShowNewFolderButton = false;
+                    if (d.ShowDialog() == System.Windows.Forms.DialogResult.OK)
+                    {
+                        URL = d.SelectedPath;
+                        // SoP 2 marks that the folder came from the dialog, so the run-8 branch
+                        // reads results from it instead of deriving the folder from the model
+                        // name.
+                        SoP = 2;
+                    }
+                    else
+                    {
+                        ProjectData.EndApp();
+                    }
+                }
+            }
+            else
+            {
+                if (k == 18)
+                {
+                    // A workbook path is mapped to the XML of the same name, which the converter
+                    // turns into a ".nas" deck beside it.
+                    URL = URL.Replace(".xlsx", ".xml");
+                    var r = System.Diagnostics.Process.Start(My.MyProject.Application.Info.DirectoryPath + @"\XMLtoNASTRAN.exe", "\"" + URL + "\"");
+                    r.WaitForExit();
+                    r.Close();
+                }
+            }
+            if (k != 18)
+            {
+                if (Option1 == "")
+                {
+                    // Answering No ends the process before anything in the model is deleted.
+                    if (Interaction.MsgBox(FE.ModelName + "に書き込みます", MsgBoxStyle.YesNo) == MsgBoxResult.No)
+                    {
+                        FE = null;
+                        ProjectData.EndApp();
+                    }
+                    FE.feWindowMaximize(0);
+                    // Clears existing model content before results are written, so results from
+                    // earlier runs do not mix with the new ones.
+                    FE.feDeleteAll(false, false, true, false);
+
+                }
+            }
+            if (k == 8)
+            {
+                // Only lowercase ".mod" is removed here; the uppercase form is removed below when
+                // the folder was not chosen.
+                DirName = FE.ModelName.Replace(".mod", "");
+                if (SoP == 2)
+                {
+                    DirName = URL;
+                }
+                else
+                {
+                    DirName = DirName.Replace(".MOD", "");
+                }
+
+                var fo = XElement.Load(DirName + @"\FOUT.xml");
+                int tcol = 0;
+                foreach (var n in fo.Elements(FileName))
+                {
+                    string NeuName = DirName + @"\" + (string)n.Element(FileNO);
+                    // Each neutral file read creates a new output set, which becomes the active
+                    // one read just below.
+                    FE.feFileReadNeutral2(0, NeuName, false, false, true, false, false, true, 0);
+
+
+
+                    var OutS = FE.feOutputSet;
+                    OutS.Get(OutS.Active);
+
+                    OutS.title = "Time : " + n.Attribute(T1).Value;
+
+                    // The set value holds the time as a number so sets can be ordered by time; a
+                    // non-numeric Time attribute throws.
+                    OutS.Value = Conversions.ToDouble(n.Attribute(T1).Value);
+                    OutS.Put(OutS.ID);
+
+                    if (n.Elements(EOUT1).Any())
+                    {
+                        int i0 = OutS.ID;
+                        var OutD = FE.feOutput;
+                        CSVDATAClass CSV1 = new CSVDATAClass();
+                        CSV1.CSVNAME = DirName + @"\" + (string)n.Element(EOUT1);
+                        CSV1.CSVREAD();
+
+                        // Row 1 is the header; column 1 of each later row holds the element ID and
+                        // the other columns are result values.
+                        string[] HeadName = CSV1.CScard(1);// 変数ヘッダー部
+                        tcol = 0;
+                        // Arrays are sized from the row count; with N rows there are N-1 data rows
+                        // stored at indices 0..N-2.
+                        int[] IDN = new int[CSV1.MaxCARD + 1];
+                        double[] EDT = new double[CSV1.MaxCARD + 1];
+                        int[] IPD = new int[CSV1.MaxCARD + 1];
+
+                        // Column 1 must come first, since it fills IDN and the count tcol used by
+                        // every later column.
+                        for (int m = 0; m <= HeadName.Count() - 1; m++)
+                        {
+                            if (m == 0)
+                            {
+                                for (int j = 2; j <= CSV1.MaxCARD; j++)
+                                {
+                                    IDN[j - 2] = Conversions.ToInteger(CSV1.CSDAT(j, m + 1));
+                                    tcol += 1;
+                                }
+                            }
+                            else if (HeadName[m].Trim() == "IP")
+                            {
+                                // The IP column must precede EMAX, EMIN, C1 and C2 in the header,
+                                // because those columns read IPD to decide which rows keep their
+                                // value.
+                                for (int j = 2; j <= CSV1.MaxCARD; j++)
+                                {
+                                    IPD[j - 2] = Conversions.ToInteger(CSV1.CSDAT(j, m + 1));
+                                }
+                            }
+                            else if (HeadName[m].Trim() == "EMAX" | HeadName[m].Trim() == "EMIN")
+                            {
+
+                                int i1 = 0;
+                                // EMAX keeps rows whose IP is 1 and EMIN keeps rows whose IP is 0;
+                                // other rows are written as 0.
+                                if (HeadName[m].Trim() == "EMAX")
+                                    i1 = 1;
+                                for (int j = 2; j <= CSV1.MaxCARD; j++)
+                                {
+                                    if (IPD[j - 2] == i1)
+                                    {
+                                        EDT[j - 2] = Conversions.ToDouble(CSV1.CSDAT(j, m + 1));
+                                    }
+                                    else
+                                    {
+                                        EDT[j - 2] = 0.0;
+                                    }
+                                }
+                                // Each column becomes output vector 890000 plus its zero-based
+                                // column index, e.g. column 3 gives 890002.
+                                OutD.InitScalarAtElem(i0, 890000 + m, HeadName[m], femap.zOutputType.FOT_ANY, true);
+
+                                OutD.PutScalarAtElem(tcol, IDN, EDT);
+                                OutD.Put(-1);
+                            }
+                            else if (HeadName[m].Trim() == "C1" | HeadName[m].Trim() == "C2")
+                            {
+
+                                for (int j = 2; j <= CSV1.MaxCARD; j++)
+                                {
+                                    if (IPD[j - 2] == 1)
+                                    {
+                                        EDT[j - 2] = Conversions.ToDouble(CSV1.CSDAT(j, m + 1));
+                                        // Folds angles into the range -90 to 90, e.g. 120 becomes
+                                        // -60 and -135 becomes 45.
+                                        if (EDT[j - 2] > 90.0)
+                                        {
+                                            EDT[j - 2] = EDT[j - 2] - 180.0;
+                                        }
+                                        else if (EDT[j - 2] < -90.0)
+                                        {
+                                            EDT[j - 2] = EDT[j - 2] + 180.0;
+                                        }
+                                    }
+                                    else
+                                    {
+                                        EDT[j - 2] = 0.0;
+                                    }
+                                }
+                                OutD.InitScalarAtElem(i0, 890000 + m, HeadName[m], femap.zOutputType.FOT_ANY, true);
+
+                                OutD.PutScalarAtElem(tcol, IDN, EDT);
+                                OutD.Put(-1);
+                            }
+                            else
+                            {
+                                for (int j = 2; j <= CSV1.MaxCARD; j++)
+                                {
+                                    EDT[j - 2] = Conversions.ToDouble(CSV1.CSDAT(j, m + 1));
+                                }
+                                OutD.InitScalarAtElem(i0, 890000 + m, HeadName[m], femap.zOutputType.FOT_ANY, true);
+
+                                OutD.PutScalarAtElem(tcol, IDN, EDT);
+                                OutD.Put(-1);
+                            }
+
+                        }
+
+                    }
+                }
+            }
+
+            else if (k == 18)
+            {
+                string lcREST = URL.Replace(".xml", ".nas");
+
+                // Imports the deck produced earlier from the chosen XML by the converter.
+                FE.feFileReadNastran(1, lcREST);
+                XElement XD = XElement.Load(URL);
+                // Stage groups are built only when the model contains a creep analysis section.
+                if (XD.Descendants(CRP).Any())
+                {
+                    femap.Group grp = FE.feGroup;
+                    // A single group object is reused, so ranges from earlier stages stay in it
+                    // unless Put clears them; each stage is stored under its ST_NO as the group
+                    // ID.
+                    foreach (var stage in XD.Descendants(ST))
+                    {
+                        foreach (var member in stage.Elements(EL))
+                        {
+                            int propID = Conversions.ToInteger(member.Value);
+                            grp.RangeAdd(femap.zGroupDefinitionType.FGD_ELEM_BYPROP, propID, propID, 1, 1);
+                        }
+                        grp.title = "Step" + (string)stage.Attribute(ST_NO);
+                        grp.Put(Conversions.ToInteger((string)stage.Attribute(ST_NO)));
+                    }
+                }
+                ProjectData.EndApp();
+            }
+            else
+            {
+                if (i != -1)
+                {
+                    RTRItoFEMAP(i);
+
+                }
+                else if (URL != "")
+                {
+                    // With an index file, only the listed XML files are written, each with its
+                    // Time; without one, every file in the folder is written with an empty time.
+                    if (System.IO.File.Exists(URL + @"\FOUT.xml"))
+                    {
+                        XElement FO = XElement.Load(URL + @"\FOUT.xml");
+                        foreach (var n in FO.Elements(FileName))
+                        {
+                            Console.WriteLine((string)n.Element(XMLName) + "を書き込んでいます");
+                            XMLOUTtoFEMAP((string)n.Element(XMLName), (string)n.Attribute(T1));
+                        }
+                        Console.WriteLine(" FEMAPへの結果書き込みが終了しました。");
+                    }
+                    else
+                    {
+                        foreach (string fp in My.MyProject.Computer.FileSystem.GetFiles(URL))
+                        {
+                            XMLOUTtoFEMAP(fp, "");
+                        }
+                        Console.WriteLine(" FEMAPへの結果書き込みが終了しました。");
+                    }
+                }
+            }
+
+            FE = null;
+        }
+
+    }
+}

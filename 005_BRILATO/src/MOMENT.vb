@@ -1,0 +1,10 @@
+''' <summary>
+''' Moment at grid G_NO with three components N1 to N3.
+''' </summary>
+Public Class MOMENT
+    Public G_NO As Integer
+    Public N1 As Double
+    Public N2 As Double
+    Public N3 As Double
+
+End Class

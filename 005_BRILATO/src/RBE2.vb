@@ -1,0 +1,9 @@
+''' <summary>
+''' ELM.CalSet fills CM from S(1) and GM from S(2) onward; it never sets GN here.
+''' </summary>
+Public Class RBE2
+    Public GN As Integer  '節点番号
+    Public CM As String
+    Public GM As New List(Of Integer)
+
+End Class
