@@ -50,6 +50,7 @@ Public Class CR_STR
 
             STR1.NODT.TFUF0Set()
             STR1.EMclear()
+            STR1.DBEAMclear()
 
             STR1.NODT.CREEP0SET()
 

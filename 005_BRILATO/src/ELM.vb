@@ -104,6 +104,7 @@ Public Class ELM
             TEU.ReDimK()
             GN.Add(CInt(S(0).Value))
             RBE2 = New RBE2
+            RBE2.GN = GN(0)
             RBE2.CM = S(1).Value
             ' Dependent nodes are S(2) onward; i - 1 shifts the 3-based loop counter to that
             ' index.

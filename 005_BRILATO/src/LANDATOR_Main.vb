@@ -43,9 +43,10 @@ Module LANDATOR_Main
         ' skipped for it.
         MainLANDATOR.IOUT_DBEAM = -99
         'XOUTファイル
+        ' The PLOT files take their names from it in every mode.
+        XOutFileName = FileName.Replace(".xml", "\OUT.xml")
         If Conv = "/x" Then
             '汎用しかないのでXOUTは一本
-            XOutFileName = FileName.Replace(".xml", "\OUT.xml")
             MainLANDATOR.IOUT = -99
 
             Dim DirInfo As System.IO.DirectoryInfo

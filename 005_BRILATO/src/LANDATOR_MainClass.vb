@@ -86,6 +86,7 @@ Public Class LANDATOR_MainClass
                         If STR_NO.STR_NO = STP.ST_NO Then
                             LISTR(LICOUNT).STRS = STR_NO
                             LISTR(LICOUNT).EMclear()
+                            LISTR(LICOUNT).DBEAMclear()
                             Exit For
                         End If
                     Next

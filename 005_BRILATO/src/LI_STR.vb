@@ -445,7 +445,7 @@ Partial Public Class LI_STR
         Next
     End Sub
     ''' <summary>
-    ''' CALC_EU2 applies only the solved free-DOF part. It also adds the increment into UZOBN, which
+    ''' CALC_EU2 applies the solved free-DOF part and the dependent DOF's increments from MPC_DU_CALC. It also adds the increment into UZOBN, which
     ''' CALC_RR multiplies by the mass and damping terms. The transform comes from TEU.T1 and
     ''' TEU.T2, so the stiffness assembly must have stored them.
     ''' </summary>
@@ -466,6 +466,8 @@ Partial Public Class LI_STR
                     If TFU.BC = 0 Then
                         ISK = TFU.ISK
                         EHENKA.UG(I) = KK.VECTOR(ISK)
+                    ElseIf TFU.BC = 2 Then
+                        EHENKA.UG(I) = TFU.DU
                     Else
                         EHENKA.UG(I) = 0.0
                     End If

@@ -117,7 +117,7 @@ Partial Public Class LI_STR
     Sub CALC12()
         Dim I, J, II, JJ As Integer
         Dim TFU As TotalNodeFD
-        Dim KNO(24) As Integer
+        Dim KNO(64) As Integer
         ' The equation count is total DOF minus constrained DOF minus MPC-dependent DOF. For
         ' example, 60 − 12 − 6 gives 42.
         KK.NODE = NODT.NMATMAX - NODT.BCMAX - NODT.MPCMAX
@@ -130,11 +130,16 @@ Partial Public Class LI_STR
                     If TFU.BC = 0 Then
                         I += 1
                         KNO(I) = TFU.ISK
+                    ElseIf TFU.BC = 2 Then
+                        For KSK As Integer = 1 To TFU.NP
+                            I += 1
+                            KNO(I) = NODT.TFU(TFU.P0(KSK)).ISK
+                        Next
                     End If
                 Next
             Next
-            ' Only free DOF reach KNO, at most 24 per element. Only pairs with JJ ≥ II are
-            ' registered, which matches the upper-triangle assembly in CALC2.
+            ' Free DOF and the masters of dependent DOF reach KNO, at most 64 per element as in
+            ' CALC2. Only pairs with JJ ≥ II are registered; INDSET orders each pair itself.
             For II = 1 To I
                 For JJ = II To I
                     KK.INDSET(KNO(II), KNO(JJ))
@@ -262,8 +267,8 @@ Partial Public Class LI_STR
         A3 = BB(3)
     End Sub
     ''' <summary>
-    ''' DBEAMSET subtracts the scaled DBEAM from SDisp, so repeated calls accumulate; DBEAMclear
-    ''' resets it. Other element types only show a message.
+    ''' DBEAMSET subtracts the scaled DBEAM from SDisp; DBEAMclear resets it where each solve
+    ''' starts over. Other element types only show a message.
     ''' </summary>
     Sub DBEAMSET()
         Dim I, J, K As Integer
@@ -329,12 +334,12 @@ Partial Public Class LI_STR
                                 Dim mat As MAT1 = STRS.MAT1(pba.MAT_NO)
                                 Dim WY As Double = LSPAN(EL.GN(0), EL.GN(1))
                                 EL.CBAR.SDisp(1) = EL.CBAR.SDisp(1) + mat.ALF * (TEMPPRB.TA + TEMPPRB.TB) / 2.0 * WY / 2.0 * dLoad
-                                EL.CBAR.SDisp(7) = EL.CBAR.SDisp(7) - EL.CBAR.SDisp(1)
+                                EL.CBAR.SDisp(7) = EL.CBAR.SDisp(7) - mat.ALF * (TEMPPRB.TA + TEMPPRB.TB) / 2.0 * WY / 2.0 * dLoad
 
                                 EL.CBAR.SDisp(5) = EL.CBAR.SDisp(5) + mat.ALF * (TEMPPRB.TP1A + TEMPPRB.TP1B) / 2.0 * WY / 2.0 * dLoad
-                                EL.CBAR.SDisp(11) = EL.CBAR.SDisp(11) - EL.CBAR.SDisp(5)
+                                EL.CBAR.SDisp(11) = EL.CBAR.SDisp(11) - mat.ALF * (TEMPPRB.TP1A + TEMPPRB.TP1B) / 2.0 * WY / 2.0 * dLoad
                                 EL.CBAR.SDisp(6) = EL.CBAR.SDisp(6) + mat.ALF * (TEMPPRB.TP2A + TEMPPRB.TP2B) / 2.0 * WY / 2.0 * dLoad
-                                EL.CBAR.SDisp(12) = EL.CBAR.SDisp(12) - EL.CBAR.SDisp(6)
+                                EL.CBAR.SDisp(12) = EL.CBAR.SDisp(12) - mat.ALF * (TEMPPRB.TP2A + TEMPPRB.TP2B) / 2.0 * WY / 2.0 * dLoad
                             ElseIf EL.ETYPE = "CQUAD4" Then
                                 Dim ps As PSHELL = STRS.PSHELL(EL.PRO_NO)
                                 Dim mat As MAT1 = STRS.MAT1(ps.MAT_NO)
@@ -752,7 +757,7 @@ Partial Public Class LI_STR
             If KSK <> 0 Then
                 MM.IIMAX = 0
                 MM.JJMAX = 0
-                MM.BMAT.Initialize()
+                Array.Clear(MM.BMAT, 0, MM.BMAT.Length)
                 For K = 1 To JJ
                     MM.BMAKE(JJ1(K), II1(K), DB(K))
                 Next
@@ -1276,7 +1281,8 @@ Partial Public Class LI_STR
     End Function
     ''' <summary>
     ''' Codes 1 to 3 return nodal U, and 51 to 53 return the R of component OUTPUTNO − 50. Codes
-    ''' 3001 to 3006 return bar end forces 1 to 6. Any other code returns zeros.
+    ''' 3001 to 3006 return bar end forces 1 to 6 (end i), 3011 to 3016 forces 7 to 12 (end j). Any
+    ''' other code returns zeros.
     ''' </summary>
     Function OUTPLOT(ByVal OUTPUTNO As Long, ByVal BANGOU() As Long) As Double()
         Dim NB As Integer = BANGOU.Count()
@@ -1309,7 +1315,7 @@ Partial Public Class LI_STR
                     If OUTPUTNO < 3010 Then
                         ANS(I) = DDT(OUTPUTNO - 3000)
                     Else
-                        ANS(I) = DDT(OUTPUTNO - 3005)
+                        ANS(I) = DDT(OUTPUTNO - 3004)
                     End If
 
                 Next

@@ -192,6 +192,7 @@ Public Class NO_STR
             End If
         Next
 
+        STR1.DBEAMclear()
         STR1.SPCDSET()
 
         STR1.FORCESET() '荷重マトリクスＰ（荷重ベクトル）	
@@ -399,9 +400,9 @@ Public Class NO_STR
 
         For cnt As Integer = 1 To STR1.NODT.NMATMAX
             ' BC = 1 freedoms keep U, UN, Ud and Udd unchanged. UN is updated in static runs too.
-            If STR1.NODT.TFU.Item(cnt).BC <> 1 Then
-                a = STR1.NODT.TFU.Item(cnt).U - STR1.NODT.TFU.Item(cnt).UN
-                STR1.NODT.TFU.Item(cnt).UN = STR1.NODT.TFU.Item(cnt).U
+            If STR1.NODT.TFU(cnt).BC <> 1 Then
+                a = STR1.NODT.TFU(cnt).U - STR1.NODT.TFU(cnt).UN
+                STR1.NODT.TFU(cnt).UN = STR1.NODT.TFU(cnt).U
 
                 If STR1.CONT.DynRUN = 1 Then
 
@@ -409,7 +410,7 @@ Public Class NO_STR
                     ' acceleration increment. Example: with BetaR 0.25, Delta 0.5, DT 0.1, a 0.01
                     ' and Ud = Udd = 0, newudd = 0.01/0.0025 = 4 and newud = (0 + 0.5*4)*0.1 =
                     ' 0.2.
-                    newudd = (a - DT * STR1.NODT.TFU(cnt).Ud - 0.5 * DT ^ 2 * STR1.NODT.TFU.Item(cnt).Udd) / (BetaR * DT ^ 2)
+                    newudd = (a - DT * STR1.NODT.TFU(cnt).Ud - 0.5 * DT ^ 2 * STR1.NODT.TFU(cnt).Udd) / (BetaR * DT ^ 2)
                     newud = (STR1.NODT.TFU(cnt).Udd + Delta * newudd) * DT
                     STR1.NODT.TFU(cnt).Ud = STR1.NODT.TFU(cnt).Ud + newud
                     STR1.NODT.TFU(cnt).Udd = STR1.NODT.TFU(cnt).Udd + newudd

@@ -1,5 +1,5 @@
 ''' <summary>
-''' ELM.CalSet fills CM from S(1) and GM from S(2) onward; it never sets GN here.
+''' ELM.CalSet fills GN from S(0), CM from S(1) and GM from S(2) onward.
 ''' </summary>
 Public Class RBE2
     Public GN As Integer  '節点番号

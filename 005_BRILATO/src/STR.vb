@@ -121,10 +121,8 @@ Partial Public Class STR
     Public Sub XMLtoDATA(ByVal DAT As XElement)
 
         '******************************************
-        B_NU = 0
-        ' The counters are reset on every call, but ElmNaRaBi is not, so a second call appends
-        ' another ordering after the first.
-        P_NU = 0
+        ' Neither the counters nor ElmNaRaBi are reset, so a second call (the RCANASET result)
+        ' adds its elements to those of the first.
 
         ' Sections are handled in document order. The element section reads GRID through G0, so
         ' the grid section must come before it.
