@@ -77,7 +77,7 @@ Public Class CSVtoXMLClass1
 
             End If
 
-            For I = 0 To CSVSTR1.Count - 1
+            For I = 0 To CNT1 - 1
                 ' A header cell containing "_NO", or a cell equal to "class", starts a record
                 ' block. Later rows are records under this header until end of file, a row too
                 ' short to reach column I, or a blank cell in column I. GoTo skips the rest of the

@@ -47,8 +47,8 @@ Module Module1
             obj.OUT_FILE_NAME = CmdArgs(1) & ".csv"
             obj.CSVMAKE()
 
-            ' This mode always reads a third argument.
-            If CmdArgs(2) = "/to_xml" Then
+            ' A third argument /to_xml also turns the CSV into XML.
+            If CmdArgs.Length > 2 AndAlso CmdArgs(2) = "/to_xml" Then
                 Dim C1 As CSVtoXMLClass1 = New CSVtoXMLClass1
 
                 C1.CSVFILENAME = CmdArgs(1) & ".csv"
