@@ -56,6 +56,7 @@ namespace XMLOUTtoFEMAP
                 else if (k == 1)
                 {
                     DNAME = arg;
+                    URL = DNAME;
                     FileSystem.FileOpen(i, DNAME, OpenMode.Input, OpenAccess.Default, OpenShare.Default, -1);
                     k = -1;
                 }
@@ -345,7 +346,7 @@ namespace XMLOUTtoFEMAP
                 {
                     // With an index file, only the listed XML files are written, each with its
                     // Time; without one, every file in the folder is written with an empty time.
-                    if (System.IO.File.Exists(URL + @"\FOUT.xml"))
+                    if (System.IO.File.Exists(System.IO.Path.Combine(URL, "FOUT.xml")))
                     {
                         XElement FO = XElement.Load(URL + @"\FOUT.xml");
                         foreach (var n in FO.Elements(FileName))
@@ -367,6 +368,99 @@ namespace XMLOUTtoFEMAP
             }
 
             FE = null;
+        }
+
+        /// <summary>
+        /// Writes one of BRILATO's result XML files into a new output set titled "Time : " + time.
+        /// </summary>
+        private static void XMLOUTtoFEMAP(string xmlPath, string time)
+        {
+            WriteOutputSet(XElement.Load(xmlPath), time);
+        }
+
+        /// <summary>
+        /// Writes the print file open as fileNo (BRILATO's .out): one output set for each " Time:"
+        /// block, its 変位, 速度, 加速度, 反力 and 梁断面力 rows turned into the result XML's shape.
+        /// </summary>
+        private static void RTRItoFEMAP(int fileNo)
+        {
+            XElement X = null;
+            string time = "", kind = "";
+            string[] names = null;
+            while (!FileSystem.EOF(fileNo))
+            {
+                string line = FileSystem.LineInput(fileNo);
+                string[] cells = line.Split(',').Select(c => c.Trim()).ToArray();
+                if (line.StartsWith(" Time:"))
+                {
+                    if (X != null) WriteOutputSet(X, time);
+                    X = new XElement("線形解析");
+                    time = line.Substring(6).Trim();
+                    kind = "";
+                }
+                else if (cells.Length == 2 && (cells[0] == "変位" || cells[0] == "速度" || cells[0] == "加速度" || cells[0] == "反力" || cells[0] == "梁断面力"))
+                {
+                    kind = cells[0];
+                    // The column header that follows names the components (T1' and T1'' as T1).
+                    names = FileSystem.LineInput(fileNo).Split(',').Select(c => c.Trim().Replace("'", "")).ToArray();
+                }
+                else if (kind != "" && cells.Length > 1)
+                {
+                    var row = new XElement(kind, new XAttribute("NO", cells[0]));
+                    for (int m = 1; m < cells.Length && m < names.Length; m++)
+                        row.SetAttributeValue(names[m], cells[m]);
+                    X.Add(row);
+                }
+            }
+            if (X != null) WriteOutputSet(X, time);
+            FileSystem.FileClose(fileNo);
+        }
+
+        /// <summary>
+        /// One output vector per result component. Vector IDs: 1000 × (1 変位, 2 速度, 3 加速度,
+        /// 4 反力 at nodes; 5 梁断面力, 6 シェル断面力 at elements) plus the component's place among
+        /// the row's attributes after NO (BRILATO writes them in a fixed order: 変位 T1 is 1001, 反力
+        /// F3 is 4003, 梁断面力 Mzj is 5012); an OUTELM vector takes its OUTNO and TITLE.
+        /// </summary>
+        private static void WriteOutputSet(XElement X, string time)
+        {
+            string[] kinds = { "変位", "速度", "加速度", "反力", "梁断面力", "シェル断面力" };
+            var OutS = FE.feOutputSet;
+            OutS.title = "Time : " + time;
+            if (time != "") OutS.Value = Conversions.ToDouble(time);
+            OutS.Put(OutS.NextEmptyID());
+            int i0 = OutS.ID;
+            var OutD = FE.feOutput;
+            for (int c = 0; c < kinds.Length; c++)
+            {
+                var rows = X.Elements(kinds[c]).ToList();
+                if (rows.Count == 0) continue;
+                int[] IDN = rows.Select(r => Conversions.ToInteger(r.Attribute("NO").Value)).ToArray();
+                var comps = rows[0].Attributes().Where(a => a.Name != "NO").Select(a => a.Name).ToList();
+                for (int m = 0; m < comps.Count; m++)
+                {
+                    double[] EDT = rows.Select(r => Conversions.ToDouble((string)r.Attribute(comps[m]) ?? "0")).ToArray();
+                    string title = kinds[c] + " " + comps[m];
+                    if (c < 4)
+                    {
+                        OutD.InitScalarAtNode(i0, (c + 1) * 1000 + m + 1, title, femap.zOutputType.FOT_ANY, true);
+                        OutD.PutScalarAtNode(IDN.Length, IDN, EDT);
+                    }
+                    else
+                    {
+                        OutD.InitScalarAtElem(i0, (c + 1) * 1000 + m + 1, title, femap.zOutputType.FOT_ANY, true);
+                        OutD.PutScalarAtElem(IDN.Length, IDN, EDT);
+                    }
+                    OutD.Put(-1);
+                }
+            }
+            foreach (var oe in X.Elements("OUTELM"))
+            {
+                var v1 = oe.Elements("V1").ToList();
+                OutD.InitScalarAtElem(i0, Conversions.ToInteger(oe.Attribute("OUTNO").Value), (string)oe.Attribute("TITLE"), femap.zOutputType.FOT_ANY, true);
+                OutD.PutScalarAtElem(v1.Count, v1.Select(v => Conversions.ToInteger(v.Attribute("ElmNO").Value)).ToArray(), v1.Select(v => Conversions.ToDouble(v.Value)).ToArray());
+                OutD.Put(-1);
+            }
         }
 
     }
