@@ -61,6 +61,7 @@ Public Class Form1
             myProcessStartInfo2.RedirectStandardOutput = True
             myProcess2.StartInfo = myProcessStartInfo2
             myProcess2.Start()
+            TextBox2.AppendText("プロセスID：" & myProcess2.Id.ToString & " で解析プログラムを実行開始しました。" & vbNewLine)
             ' Attach the handler before BeginOutputReadLine so no early output lines are missed.
             AddHandler myProcess2.OutputDataReceived, AddressOf Received
             ' BeginOutputReadLine requires RedirectStandardOutput to be True and must follow
@@ -82,7 +83,8 @@ Public Class Form1
     ''' </summary>
     Public Function XLSXtoCSVtoXML() As Boolean
         Dim flag As Boolean = True
-        Dim commandline As String = Application.StartupPath + "\CSVtoXMLforJR.exe"    'DOS窓でコマンドを入力してくれるアプリの絶対パスを指定
+        ' Combined, not joined with "\": Mono finds the converter's libraries beside it only then.
+        Dim commandline As String = IO.Path.Combine(Application.StartupPath, "CSVtoXMLforJR.exe")    'DOS窓でコマンドを入力してくれるアプリの絶対パスを指定
 
         Dim myProcess As Process = New Process  'プロセスオブジェクトを作成
         ' The converter receives the path without its extension, e.g. C:\data\model.
@@ -111,6 +113,14 @@ Public Class Form1
         Return flag
     End Function
 
+
+    ''' <summary>
+    ''' Appends each line that a started program writes to TextBox2, on the form's thread.
+    ''' </summary>
+    Private Sub Received(ByVal sender As Object, ByVal e As DataReceivedEventArgs)
+        If e.Data Is Nothing Then Exit Sub
+        Me.Invoke(New AppendTextInvoker(AddressOf TextBox2.AppendText), e.Data & vbNewLine)
+    End Sub
 
     '終了した時に実行されるメソッド
     Private Sub Process_Exited(ByVal sender As Object, ByVal e As System.EventArgs)
