@@ -11,7 +11,7 @@ Public Class XMLtoNASTRANClass
     Public Sub XtoConT()
         Sw.WriteLine("SOL 101")
         Sw.WriteLine("CEND")
-        Sw.WriteLine("TITLE = " & XMLDATA.Root.<解析コントロール>.<タイトル>.FirstOrDefault()?.Value)
+        Sw.WriteLine("TITLE = " & XMLDATA.Root.<解析コントロール>.FirstOrDefault()?.<タイトル>.Value)
         For Each LI As XElement In XMLDATA.Root.<解析コントロール>.<線形解析>
             For Each CA As XElement In LI.<CASE>
                 Sw.WriteLine("SUBCASE " & CA.<CASE番号>.Value)
