@@ -110,7 +110,6 @@ Public Class BrilatoTests
         Next
         ' Creep: the same 1 mm on top of the shrinkage of the bars without it, at every step.
         Dim plain As String = Run.Folder("creep.xml")
-        Brilato(plain, "/xt creep.xml")
         Edit(dir, "creep.xml", "N3=""-100""", "N3=""0""", "</節点集中荷重>", Dbeam)
         Edit(plain, "creep.xml", "N3=""-100""", "N3=""0""")
         Brilato(dir, "/xt creep.xml")
