@@ -1,12 +1,12 @@
 ''' <summary>
 ''' Runs a program of the project the way its users do (mono, MONO_IOMAP=all) in a fresh folder
-''' that holds copies of the samples named.
+''' that holds copies of the samples named; the folder's name has a space, as users' folders may.
 ''' </summary>
 Public Module Run
     Public ReadOnly Bin As String = AppDomain.CurrentDomain.BaseDirectory
 
     Public Function Folder(ParamArray samples() As String) As String
-        Dim dir As String = Path.Combine(Path.GetTempPath(), "brtest_" & Guid.NewGuid().ToString("N"))
+        Dim dir As String = Path.Combine(Path.GetTempPath(), "brtest " & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(dir)
         For Each s As String In samples
             File.Copy(Path.Combine(Bin, "data", s), Path.Combine(dir, s))

@@ -33,8 +33,8 @@ Public Class Form1
             Dim commandline = Application.StartupPath + "\BRILATO.exe"
             ' For example, C:\data\model.xlsx becomes C:\data\model.xml, the file XLSXtoCSVtoXML
             ' has just written.
-            Dim datafilename As String = TextBox1.Text.Replace(".xlsx", ".xml")
-            Dim myProcessStartInfo2 As New ProcessStartInfo(commandline, " /xt " & datafilename & " p")
+            Dim datafilename As String = IO.Path.ChangeExtension(TextBox1.Text, ".xml")
+            Dim myProcessStartInfo2 As New ProcessStartInfo(commandline, " /xt """ & datafilename & """ p")
             myProcessStartInfo2.UseShellExecute = False
             ' With UseShellExecute False, False here shows the analysis in its own console window.
             myProcessStartInfo2.CreateNoWindow = False
@@ -54,8 +54,8 @@ Public Class Form1
 
             myProcess2 = New Process
             Dim commandline = Application.StartupPath + "\BRILATO.exe"
-            Dim datafilename As String = TextBox1.Text.Replace(".xlsx", ".xml")
-            Dim myProcessStartInfo2 As New ProcessStartInfo(commandline, " /xt " & datafilename)
+            Dim datafilename As String = IO.Path.ChangeExtension(TextBox1.Text, ".xml")
+            Dim myProcessStartInfo2 As New ProcessStartInfo(commandline, " /xt """ & datafilename & """")
             myProcessStartInfo2.UseShellExecute = False
             myProcessStartInfo2.CreateNoWindow = True
             myProcessStartInfo2.RedirectStandardOutput = True
@@ -88,9 +88,9 @@ Public Class Form1
 
         Dim myProcess As Process = New Process  'プロセスオブジェクトを作成
         ' The converter receives the path without its extension, e.g. C:\data\model.
-        Dim datafilename As String = TextBox1.Text.Replace(".xlsx", "")
+        Dim datafilename As String = IO.Path.ChangeExtension(TextBox1.Text, Nothing)
 
-        Dim myProcessStartInfo As New ProcessStartInfo(commandline, " /xlsx_to_csv " & datafilename & " /to_xml ")
+        Dim myProcessStartInfo As New ProcessStartInfo(commandline, " /xlsx_to_csv """ & datafilename & """ /to_xml ")
         myProcessStartInfo.UseShellExecute = False
         myProcessStartInfo.CreateNoWindow = True
         myProcessStartInfo.RedirectStandardOutput = True
@@ -137,11 +137,11 @@ Public Class Form1
         Dim commandline As String = Application.StartupPath + "\XMLOUTtoFEMAP.exe"
         ' Unlike Button3, this passes the name without extension and does not wait for the process
         ' to finish.
-        Dim datafilename As String = TextBox1.Text.Replace(".xlsx", "")
+        Dim datafilename As String = IO.Path.ChangeExtension(TextBox1.Text, Nothing)
         'ProcessStartInfoオブジェクトを作成する
         '第１引数：実行するファイルのパス
         '第２引数：コマンドライン引数（ファイル名）
-        Dim myProcessStartInfo2 As New ProcessStartInfo(commandline, " /xml " & datafilename & " /No_MSG")
+        Dim myProcessStartInfo2 As New ProcessStartInfo(commandline, " /xml """ & datafilename & """ /No_MSG")
         myProcessStartInfo2.UseShellExecute = False
         myProcessStartInfo2.CreateNoWindow = True
         myProcessStartInfo2.RedirectStandardOutput = True
@@ -174,11 +174,11 @@ Public Class Form1
         If Not XLSXtoCSVtoXML() Then Exit Sub
 
         Dim commandline As String = Application.StartupPath + "\XMLOUTtoFEMAP.exe"
-        Dim datafilename As String = TextBox1.Text.Replace(".xlsx", ".xml")
+        Dim datafilename As String = IO.Path.ChangeExtension(TextBox1.Text, ".xml")
 
         Dim myProcess As Process = New Process  'プロセスオブジェクトを作成
 
-        Dim myProcessStartInfo As New ProcessStartInfo(commandline, " /XMLtoNAS " & datafilename)
+        Dim myProcessStartInfo As New ProcessStartInfo(commandline, " /XMLtoNAS """ & datafilename & """")
         myProcessStartInfo.UseShellExecute = False
         myProcessStartInfo.CreateNoWindow = True
         myProcessStartInfo.RedirectStandardOutput = True
@@ -191,6 +191,7 @@ Public Class Form1
         myProcess.WaitForExit()
         If myProcess.ExitCode <> 0 Then
             TextBox2.Text = "Nastranデータに変換できませんでした!!!"
+            myProcess.Close()
             Exit Sub
         End If
 
