@@ -21,7 +21,7 @@ Module Module1
         '------------------------------------------------------------
         ' 出力ファイル名を設定
         '------------------------------------------------------------
-        OutputNASTRANFile = InputXMLFile.Replace(".xml", ".nas")
+        OutputNASTRANFile = IO.Path.ChangeExtension(InputXMLFile, ".nas")
         ' False overwrites any existing file. The file is written in Shift_JIS; for example,
         ' model.xml becomes model.nas.
         F.Sw = New IO.StreamWriter(OutputNASTRANFile, False, System.Text.Encoding.GetEncoding("Shift_JIS"))

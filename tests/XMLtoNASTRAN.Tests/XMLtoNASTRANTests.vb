@@ -35,6 +35,15 @@ Public Class XMLtoNASTRANTests
     End Sub
 
     <Fact>
+    Public Sub UpperCaseExtensionKeepsTheModel()
+        Dim dir As String = Run.Folder()
+        File.Copy(Path.Combine(Run.Bin, "data", "beam.xml"), Path.Combine(dir, "BEAM.XML"))
+        Run.Program("XMLtoNASTRAN.exe", "BEAM.XML", dir)
+        Assert.Equal("ROOT", XDocument.Load(Path.Combine(dir, "BEAM.XML")).Root.Name.LocalName)
+        Assert.Equal("ENDDATA", File.ReadAllLines(Path.Combine(dir, "BEAM.nas")).Last())
+    End Sub
+
+    <Fact>
     Public Sub AddWritesTheBulkDataOnly()
         Dim dir As String = Run.Folder("beam.xml")
         Dim out As String = Run.Program("XMLtoNASTRAN.exe", "/ADD beam.xml", dir, "x" & vbLf)
