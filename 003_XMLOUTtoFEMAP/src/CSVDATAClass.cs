@@ -28,9 +28,8 @@ namespace XMLOUTtoFEMAP
             // encoding to read correctly.
             using (System.IO.StreamReader sr = new System.IO.StreamReader(CSVNAME, System.Text.Encoding.GetEncoding(932)))
             {
-                // The do/while reads at least one line, so an empty file makes tmpST null and
-                // Split throws.
-                do
+                // An empty file gives no rows.
+                while (sr.Peek() != -1)
                 {
                     string tmpST = sr.ReadLine();
                     string[] STArray = tmpST.Split(',');
@@ -38,7 +37,6 @@ namespace XMLOUTtoFEMAP
                     CSV1.Add(MaxCARD, STArray);
                     MaxCARD += 1;
                 }
-                while (sr.Peek() != -1);
             }
         }
 

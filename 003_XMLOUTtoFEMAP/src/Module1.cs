@@ -310,7 +310,7 @@ namespace XMLOUTtoFEMAP
 
             else if (k == 18)
             {
-                string lcREST = URL.Replace(".xml", ".nas");
+                string lcREST = System.IO.Path.ChangeExtension(URL, ".nas");
 
                 // Imports the deck produced earlier from the chosen XML by the converter.
                 FE.feFileReadNastran(1, lcREST);
@@ -352,7 +352,8 @@ namespace XMLOUTtoFEMAP
                         foreach (var n in FO.Elements(FileName))
                         {
                             Console.WriteLine((string)n.Element(XMLName) + "を書き込んでいます");
-                            XMLOUTtoFEMAP((string)n.Element(XMLName), (string)n.Attribute(T1));
+                            // The listed file lies in the result folder, beside FOUT.xml.
+                            XMLOUTtoFEMAP(System.IO.Path.Combine(URL, System.IO.Path.GetFileName((string)n.Element(XMLName))), (string)n.Attribute(T1));
                         }
                         Console.WriteLine(" FEMAPへの結果書き込みが終了しました。");
                     }

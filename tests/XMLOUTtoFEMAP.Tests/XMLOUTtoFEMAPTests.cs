@@ -79,6 +79,9 @@ namespace XMLOUTtoFEMAP.Tests
             // The creep Young's modulus of each bar comes as its OUTELM vector.
             Assert.Single(out1, l => l.StartsWith("FEMAP: set 6 vector 70001 \"Beam EC\" at elements: 2="));
             Assert.Contains("creep\\S01_000003.50.xmlを書き込んでいます", out1);
+            // The listed files are found in the result folder when run from another one.
+            string[] out2 = Run("XMLOUTtoFEMAP.exe", "/xml \"" + Path.Combine(dir, "creep") + "\" /No_MSG", Folder());
+            Assert.Equal(sets, out2.Where(l => l.StartsWith("FEMAP: output set")));
         }
 
         [Fact]
