@@ -102,6 +102,8 @@ Public Class CSVtoXMLClass1
                             End If
 
                         End If
+                        ' A record shorter than its header reads its missing cells as blank.
+                        If CSVSTR2.Count < CSVSTR1.Count Then CSVSTR2 = (CDATA1 & New String(","c, CSVSTR1.Count - CSVSTR2.Count)).Split(",")
                         For K = I To CSVSTR1.Count - 1
 
 
@@ -110,7 +112,7 @@ Public Class CSVtoXMLClass1
                                 If CSVSTR1(K).IndexOf("()") > 1 Then
                                     CSVSTR3 = CSVSTR1(K).Split("(")
                                     KK = K
-                                    Do Until CSVSTR2(KK).Trim = ""
+                                    Do Until KK > CSVSTR2.Count - 1 OrElse CSVSTR2(KK).Trim = ""
                                         XNOD(I).Add(New XElement(CSVSTR3(0).Trim, CSVSTR2(KK).Trim()))
                                         KK = KK + 1
                                     Loop
@@ -126,11 +128,12 @@ Public Class CSVtoXMLClass1
                 End If
 
                 ' Later rows are transposed: column I+1 names a child and each cell from I+2 on
-                ' holds its value. The first row creates one "テーブル" element per value. For
+                ' holds its value. Each value with no "テーブル" element yet creates one. For
                 ' example, rows ",x,1,2" and ",y,3,4" at I=0 give
                 ' <テーブル><x>1</x><y>3</y></テーブル><テーブル><x>2</x><y>4</y></テーブル>.
                 If CSVSTR1(I).IndexOf("テーブル") > -1 Then
-                    KK = 0
+                    ' Elements made by an earlier block of the same name are passed over.
+                    KK = XNOD(I).Elements(CSVSTR1(I).Trim).Count
                     Do
                         CDATA1 = SR.ReadLine()
                         If CDATA1 = Nothing Then GoTo EXIT_SUB1
@@ -142,29 +145,28 @@ Public Class CSVtoXMLClass1
                         For K1 = I + 2 To CSVSTR2.Count - 1
                             '"テーブル"の　右タグが空白ならば脱出
                             If CSVSTR2(K1).Trim = "" Then Exit For
-                            If KK = 0 Then
+                            If XNOD(I).Elements(CSVSTR1(I).Trim).Count = KK + K1 - I - 2 Then
                                 XNOD(I).Add(New XElement(CSVSTR1(I).Trim()))
 
                             End If
 
 
-                            XNOD(I).Elements(CSVSTR1(I).Trim)(K1 - I - 2).Add(New XElement(CSVSTR2(I + 1).Trim, CSVSTR2(K1).Trim))
+                            XNOD(I).Elements(CSVSTR1(I).Trim)(KK + K1 - I - 2).Add(New XElement(CSVSTR2(I + 1).Trim, CSVSTR2(K1).Trim))
                         Next
-                        KK = 1
 
                     Loop
 
                 End If
 
                 If CSVSTR1(I).Trim <> "" Then
-                    If CSVSTR1(I + 1).Trim <> "" Then
+                    If I < CSVSTR1.Count - 1 AndAlso CSVSTR1(I + 1).Trim <> "" Then
 
                         ' OPT is 1 unless an OPT1 row changed it. Each following cell, up to the
                         ' first blank, becomes its own element with the same name.
                         If OPT = 1 Then
                             KK = 1
                             Do
-                                If CSVSTR1(I + KK).Trim = "" Then Exit Do
+                                If I + KK > CSVSTR1.Count - 1 OrElse CSVSTR1(I + KK).Trim = "" Then Exit Do
                                 XNOD(I).Add(New XElement(CSVSTR1(I).Trim, CSVSTR1(I + KK).Trim))
                                 KK = KK + 1
                             Loop While KK <= 65000
@@ -175,7 +177,7 @@ Public Class CSVtoXMLClass1
                             ' on one element.
                             If CSVSTR1(I + 1).IndexOf("_NO") > -1 Then
                                 XITEM = New XElement(CSVSTR1(I).Trim)
-                                For K = I + 1 To CSVSTR1.Count Step 2
+                                For K = I + 1 To CSVSTR1.Count - 2 Step 2
                                     If CSVSTR1(K).Trim = "" Then Exit For
                                     XITEM.SetAttributeValue(CSVSTR1(K).Trim, CSVSTR1(K + 1).Trim)
                                 Next

@@ -14,7 +14,7 @@ Module Module1
             Return XX(i)
         End Get
         Set(ByVal value As CSVtoXMLClass1)
-            If XX.ContainsKey(i) Then
+            If Not XX.ContainsKey(i) Then
                 XX.Add(i, value)
             Else
                 XX(i) = value

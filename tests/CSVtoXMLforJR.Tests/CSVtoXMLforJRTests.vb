@@ -55,12 +55,31 @@ Public Class CSVtoXMLforJRTests
     <Fact>
     Public Sub Opt1RowSwitchesToAttributePairs()
         Dim dir As String = Run.Folder()
-        Csv(dir, "m.csv", "構造物形状,", "OPT1,", ",FORCE,G_NO,3,N1,0,", ",構造番号,1,")
+        Csv(dir, "m.csv", "構造物形状,", "OPT1,", ",FORCE,G_NO,3,N1,0,", ",MOMENT,G_NO,3,N1,5", ",構造番号,1,")
         Convert(dir, "/xml m")
         Dim root As XElement = XDocument.Load(Path.Combine(dir, "m.xml")).Root
         Assert.Empty(root...<OPT1>)
         Assert.Equal("0", root.<構造物形状>.<FORCE>.@N1)
+        Assert.Equal("5", root.<構造物形状>.<MOMENT>.@N1)
         Assert.Equal("1", root.<構造物形状>.<構造番号>.Value)
+    End Sub
+
+    <Fact>
+    Public Sub RowsThatRunToTheLineEnd()
+        Dim dir As String = Run.Folder()
+        Csv(dir, "r.csv", "構造物形状,", ",構造番号,1", ",名前", ",テーブル", ",,x,1,2", ",,y,3,4", ",", ",テーブル", ",,x,5", ",,y,6,8", ",",
+            ",格点,", ",,GRID,", ",,,G_NO,X,GN()", ",,,1,5,7,8", ",,,2")
+        Convert(dir, "/xml r")
+        Dim shape As XElement = XDocument.Load(Path.Combine(dir, "r.xml")).Root.<構造物形状>.Single()
+        Assert.Equal("1", shape.<構造番号>.Value)
+        Assert.Single(shape.<名前>)
+        ' A second table block adds its own tables, and a longer row adds more.
+        Assert.Equal({"1", "2", "5", Nothing}, shape.<テーブル>.Select(Function(t) t.<x>.Value))
+        Assert.Equal({"3", "4", "6", "8"}, shape.<テーブル>.Select(Function(t) t.<y>.Value))
+        ' A list to the line's end, and a record shorter than its header: its X is blank.
+        Dim grids = shape.<格点>.<GRID>.ToList()
+        Assert.Equal({"7", "8"}, grids(0).<GN>.Select(Function(g) g.Value))
+        Assert.Equal({"2", ""}, {grids(1).@G_NO, grids(1).@X})
     End Sub
 
     <Fact>
