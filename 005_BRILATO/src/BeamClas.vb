@@ -146,6 +146,22 @@ Public Class BeamClas
             Next
         Next
 
+        '------------------------------- 解放による消去
+        Dim ZaX As Byte, ZaY As Byte
+
+        ' Kaigyo(i, j) flags freedom j at end i, and ZaX maps this to 1-12; for example, end 2,
+        ' freedom 5 gives 11. Releases come before the offsets and the transformation, so ZaX
+        ' indexes the member's own axes at its ends.
+        For i = 1 To 2
+            For j = 1 To 6
+                If BEM.Kaigyo(i, j) Then
+                    ZaX = j + (i - 1) * 6
+                    ZaY = 12
+                    Call PINS(ZaX, ZaY, ELMAT, DF)
+                End If
+            Next
+        Next
+
         ' ExI equal to 9999 marks a member without end offsets; only ExI is checked. HENSIN 1 also
         ' skips offsets. Lo is applied as Lo transposed * ELMAT * Lo.
         If BEM.ExI <> 9999.0# And HENSIN <> 1 Then
@@ -246,22 +262,6 @@ Public Class BeamClas
             End If
         End If
 
-        '------------------------------- 解放による消去
-        Dim ZaX As Byte, ZaY As Byte
-
-        ' Kaigyo(i, j) flags freedom j at end i, and ZaX maps this to 1-12; for example, end 2,
-        ' freedom 5 gives 11. Releases come after the transformation, so ZaX indexes the axes
-        ' ELMAT ends in.
-        For i = 1 To 2
-            For j = 1 To 6
-                If BEM.Kaigyo(i, j) Then
-                    ZaX = j + (i - 1) * 6
-                    ZaY = 12
-                    Call PINS(ZaX, ZaY, ELMAT, DF)
-                End If
-            Next
-        Next
-
     End Sub
     ''' <summary>
     ''' Lumped mass with the same half-mass per end as Calc. End offsets and Ti/Tj are not applied
@@ -291,6 +291,21 @@ Public Class BeamClas
         For i = 2 To 12
             For j = 1 To i - 1
                 MASS(i, j) = MASS(j, i)
+            Next
+        Next
+
+        '------------------------------- 解放による消去
+        Dim ZaX As Byte, ZaY As Byte
+
+        ' As in Calc, in the member's own axes; a freedom that carries no mass (the rotations)
+        ' has nothing to release.
+        For i = 1 To 2
+            For j = 1 To 6
+                If BEM.Kaigyo(i, j) Then
+                    ZaX = j + (i - 1) * 6
+                    ZaY = 12
+                    If MASS(ZaX, ZaX) <> 0.0# Then Call Module2.PINS(ZaX, ZaY, MASS, DF)
+                End If
             Next
         Next
 
@@ -342,19 +357,6 @@ Public Class BeamClas
                 Next
             End If
         End If
-
-        '------------------------------- 解放による消去
-        Dim ZaX As Byte, ZaY As Byte
-
-        For i = 1 To 2
-            For j = 1 To 6
-                If BEM.Kaigyo(i, j) Then
-                    ZaX = j + (i - 1) * 6
-                    ZaY = 12
-                    Call Module2.PINS(ZaX, ZaY, MASS, DF)
-                End If
-            Next
-        Next
 
     End Sub
     ''' <summary>

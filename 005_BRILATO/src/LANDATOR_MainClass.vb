@@ -54,8 +54,7 @@ Public Class LANDATOR_MainClass
                 CDEF = New AnaCont
                 CDEF.XMLtoDATA(XX)
                 KEIKA_S.Add(CDEF)
-                ' Only the last analysis control element is kept here, and the creep branch reads
-                ' its settings from it rather than from ACONT1.
+                ' The creep branch takes its own control element again, by its place in the file.
                 CDATXML = XX
             ElseIf XX.Name = "PLOT" Then
                 ' Created on the first PLOT element only; stays Nothing when there is none and is
@@ -68,13 +67,13 @@ Public Class LANDATOR_MainClass
 
 
         ' Not reset between analysis controls, so case numbering runs on across all linear
-        ' controls.
+        ' controls; each control's LISTR reaches up to its last number.
         Dim LICOUNT As Integer = 0
 
 
         For Each ACONT1 In KEIKA_S
             If ACONT1.AnaTYPE = "線形解析" Then
-                Dim LISTR(ACONT1.StCase.Count) As LI_STR
+                Dim LISTR(LICOUNT + ACONT1.StCase.Count) As LI_STR
                 For Each STP In ACONT1.StCase
                     LICOUNT = LICOUNT + 1
                     LISTR(LICOUNT) = New LI_STR
@@ -132,6 +131,7 @@ Public Class LANDATOR_MainClass
                 System.Console.WriteLine(SoftVerCreep)
 
                 Dim CRSTR1 As New CR_STR
+                CDATXML = XBASE.Root.Elements("解析コントロール")(KEIKA_S.IndexOf(ACONT1))
                 ' Creep runs use only the first structure and the first stage case, so both must
                 ' exist.
                 CRSTR1.STR1.STRS = STR_S(0)

@@ -249,7 +249,7 @@ Partial Public Class LI_STR
             If CONT.DynRUN = 1 Then
                 MCMAT_NO = M.E_NO
                 BNP.MCALC()
-                MASS = B1.MASS
+                MASS = BNP.MASS
                 For j1 = 1 To M.GN.Count * M.IFREE
                     For i1 = 1 To M.GN.Count * M.IFREE
                         CMAT(j1, i1) = CONT.RayleighA * MASS(j1, i1) + CONT.RayleighB * BNP.ELMAT(j1, i1)

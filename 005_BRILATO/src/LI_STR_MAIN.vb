@@ -449,7 +449,7 @@ Partial Public Class LI_STR
                                 AX = dLoad * GRV.N1 * EL.CONM2.M
                                 AY = dLoad * GRV.N2 * EL.CONM2.M
                                 AZ = dLoad * GRV.N3 * EL.CONM2.M
-                                LZHENKA2(0, EL.CONM2.CID, AX, AY, AZ)
+                                LZHENKA(0, EL.GN(0), AX, AY, AZ)
                                 NODT.FSET_Force(EL.GN(0), AX, AY, AZ)
                             ElseIf EL.ETYPE = "CQUAD4" Then
                                 Dim ps As PSHELL = STRS.PSHELL(EL.PRO_NO)

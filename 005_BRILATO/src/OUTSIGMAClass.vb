@@ -87,7 +87,7 @@ Public Class OUTSIGMAClass
 
         '断面力・モーメントの計算
         MomentX = ((My1 + My4) - (My3 + My2)) / (L4 + L2)
-        MomentY = ((Mx4 + Mx2) - (Mx1 + Mx2)) / (L3 + L1)
+        MomentY = ((Mx4 + Mx3) - (Mx1 + Mx2)) / (L3 + L1)
         Force_X = (X3 + X2 - (X1 + X4)) / (L2 + L4)
         Force_Y = (Y3 + Y4 - (Y1 + Y2)) / (L3 + L1)
 
@@ -100,10 +100,10 @@ Public Class OUTSIGMAClass
         '上フランジならSIGU
         '下フランジならSIGL
 
-        SIGUX = (Force_X / T) - MomentX * (T ^ 3 / 12) * (T / 2)
-        SIGLX = (Force_X / T) + MomentX * (T ^ 3 / 12) * (T / 2)
-        SIGUY = (Force_Y / T) - MomentY * (T ^ 3 / 12) * (T / 2)
-        SIGLY = (Force_Y / T) + MomentY * (T ^ 3 / 12) * (T / 2)
+        SIGUX = (Force_X / T) - MomentX / (T ^ 3 / 12) * (T / 2)
+        SIGLX = (Force_X / T) + MomentX / (T ^ 3 / 12) * (T / 2)
+        SIGUY = (Force_Y / T) - MomentY / (T ^ 3 / 12) * (T / 2)
+        SIGLY = (Force_Y / T) + MomentY / (T ^ 3 / 12) * (T / 2)
 
     End Sub
 

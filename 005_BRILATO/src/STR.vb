@@ -267,9 +267,7 @@ Partial Public Class STR
                         py.PS = CType(B.@PS, String)
 
                         '       　局所座標系のない場合には、0と代入
-                        If B.@CD.Trim = "" Then
-                            ' This branch is reached only when CD is present but blank. A missing
-                            ' CD attribute throws at Trim above.
+                        If B.@CD Is Nothing OrElse B.@CD.Trim = "" Then
                             py.CD = 0
                         Else
                             py.CD = CType(B.@CD, Integer)

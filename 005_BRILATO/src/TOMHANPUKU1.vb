@@ -71,11 +71,12 @@ Public Class TOMHANPUKU1
         If i = j Then
             Return
         End If
-        For k = INDEX1(i) + 1 To INDEX1(i + 1) - 1
-            If j = INDEX2(k) Then
+        ' A column past all of row i's goes in at INDEX1(i + 1), ahead of row i + 1's diagonal.
+        For k = INDEX1(i) + 1 To INDEX1(i + 1)
+            If k < INDEX1(i + 1) AndAlso j = INDEX2(k) Then
                 Return
             End If
-            If j < INDEX2(k) Then
+            If k = INDEX1(i + 1) OrElse j < INDEX2(k) Then
                 For l = i + 1 To NNMAX
                     INDEX1(l) = INDEX1(l) + 1
                 Next
@@ -83,7 +84,7 @@ Public Class TOMHANPUKU1
                 For l = INDEX1(NNMAX) To k Step -1
                     INDEX2(l) = INDEX2(l - 1)
                 Next
-                INDEX2(k) = k
+                INDEX2(k) = j
                 Return
             End If
         Next

@@ -261,14 +261,15 @@ Public Class CreepClass1
                 ' and the JSCE branches.
                 Seigen()
                 Creep = 0.0
-                If T1 > T0 And 0.0001 < T0 Then
+                If T1 > T0 And 1.0 < T0 Then
 
                     Dim CaX, CbX As Double
-                    ' Math.Log(T0) is 0 at T0 = 1 and negative below it, so the power -0.67 gives
-                    ' infinity or NaN there. Loading age must exceed one day. After Seigen, VS is
-                    ' at least 25, so Log(VS / 10) is at least about 0.92.
-                    CaX = 15 * (C + W) ^ 2 * (W / C) ^ 2.4 * Math.Log(T0) ^ -0.67
-                    CbX = 4500 * (C + W) ^ 1.4 * (W / C) ^ 4.2 * Math.Log(VS / 10) ^ -2.2 * (1 - RH / 100) ^ 0.36 * T0sh ^ -0.3
+                    ' Math.Log(T0) is 0 at T0 = 1 and negative below it, where the power -0.67
+                    ' has no finite value, so loading ages of one day or less give no creep. After
+                    ' Seigen, VS is at least 25, so Log(VS / 10) is at least about 0.92, and WC
+                    ' holds W/C in percent within 40 to 65.
+                    CaX = 15 * (C + W) ^ 2 * (WC / 100.0) ^ 2.4 * Math.Log(T0) ^ -0.67
+                    CbX = 4500 * (C + W) ^ 1.4 * (WC / 100.0) ^ 4.2 * Math.Log(VS / 10) ^ -2.2 * (1 - RH / 100) ^ 0.36 * T0sh ^ -0.3
                     Creep = (CaX + CbX) * (1 - Math.Exp(-0.09 * (T1 - T0) ^ 0.6)) * (1 * 10 ^ -10)
 
                     ' EC returns the modulus already multiplied by SBY(SUNIT). Dividing that

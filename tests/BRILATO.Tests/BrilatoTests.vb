@@ -76,6 +76,51 @@ Public Class BrilatoTests
     End Sub
 
     <Fact>
+    Public Sub PinnedEndOfAnInclinedBar()
+        ' Two bars at 45 degrees, clamped at both far ends, bar 2 pinned at node 2: two cantilevers
+        ' of length √2 share a load of 10 across them, P L³ / 6 E I.
+        Dim dir As String = Run.Folder("beam.xml", "dynamic_step.xml")
+        Edit(dir, "beam.xml", "G_NO=""2"" X=""1"" Y=""0"" Z=""0""", "G_NO=""2"" X=""1"" Y=""0"" Z=""1""", "G_NO=""3"" X=""2"" Y=""0"" Z=""0""", "G_NO=""3"" X=""2"" Y=""0"" Z=""2""",
+             "<GN>2</GN><GN>3</GN><X1>0</X1><X2>0</X2><X3>1</X3>", "<GN>2</GN><GN>3</GN><X1>0</X1><X2>0</X2><X3>1</X3><PA>56</PA>",
+             "<GN>1</GN></SPC>", "<GN>1</GN><GN>3</GN></SPC>", "<FORCE G_NO=""3"" N1=""0"" N2=""0"" N3=""-10"" />", "<FORCE G_NO=""2"" N1=""0"" N2=""10"" N3=""0"" />")
+        Brilato(dir, "/xt beam.xml")
+        Assert.Equal(0.00023570226, Disp(Path.Combine(dir, "beam", "S000001.xml"), 2, "T2"), 10)
+        ' The same frame under the sudden load of dynamic_step: the pin releases no mass it lacks.
+        Dim model As XDocument = XDocument.Load(Path.Combine(dir, "beam.xml"))
+        model.Root.<解析コントロール>.Single().ReplaceWith(XDocument.Load(Path.Combine(dir, "dynamic_step.xml")).Root.<解析コントロール>.Single())
+        model.Save(Path.Combine(dir, "dyn.xml"))
+        ' Without a display, a run that stops on NaN ends with an error instead of a message box.
+        Environment.SetEnvironmentVariable("DISPLAY", Nothing)
+        Brilato(dir, "/xt dyn.xml")
+        Assert.Equal(0.00020820159, Disp(Path.Combine(dir, "dyn", "S000030.xml"), 2, "T2"), 10)
+    End Sub
+
+    <Fact>
+    Public Sub GravityOnAMassAtANodeInLocalAxes()
+        ' As NodeInLocalCoordinateSystem, with the tip load as the weight of a mass of 10; nodes 1
+        ' and 2 have no CD attribute at all.
+        Dim dir As String = Run.Folder("beam.xml")
+        Edit(dir, "beam.xml", "<格点>", "<局所座標系><CORD2R CID_NO=""10"" A1=""0"" A2=""0"" A3=""0"" B1=""1"" B2=""0"" B3=""0"" C1=""0"" C2=""0"" C3=""1"" /></局所座標系><格点>",
+             "G_NO=""3"" X=""2"" Y=""0"" Z=""0"" PS="""" CD=""""", "G_NO=""3"" X=""2"" Y=""0"" Z=""0"" PS="""" CD=""10""", " CD="""" />", " />", "RHO=""7.85""", "RHO=""0""",
+             "</要素>", "<汎用 ETYPE=""CONM2"" E_NO=""3"" PRO_NO=""0""><GN>3</GN><CID>0</CID><M>10</M></汎用></要素>",
+             "<FORCE G_NO=""3"" N1=""0"" N2=""0"" N3=""-10"" />", "", "</節点集中荷重>", "</節点集中荷重><重力荷重><GRAV CID_NO=""0"" N1=""0"" N2=""0"" N3=""-1"" /></重力荷重>")
+        Brilato(dir, "/xt beam.xml")
+        Assert.Equal(-0.0013333333, Disp(Path.Combine(dir, "beam", "S000001.xml"), 3, "T1"), 9)
+    End Sub
+
+    <Fact>
+    Public Sub CreepFromAnEarlyAgeThenALinearControl()
+        ' Steps of half a day from day 0, then a linear control after the creep one.
+        Dim dir As String = Run.Folder("creep.xml", "beam.xml")
+        Dim linear As String = XDocument.Load(Path.Combine(dir, "beam.xml")).Root.<解析コントロール>.Single().ToString()
+        Edit(dir, "creep.xml", "増分日=""7""", "増分日=""0.5""", "</ROOT>", linear & "</ROOT>")
+        Brilato(dir, "/xt creep.xml")
+        Assert.True(Disp(Path.Combine(dir, "creep", "S01_000000.75.xml"), 3, "T3") < 0)
+        ' Numbering runs on from the creep stages.
+        Assert.True(Disp(Path.Combine(dir, "creep", "S000003.xml"), 3, "T3") < 0)
+    End Sub
+
+    <Fact>
     Public Sub CreepWritesEachStepAndItsList()
         Dim dir As String = Run.Folder("creep.xml")
         Brilato(dir, "/xt creep.xml")
