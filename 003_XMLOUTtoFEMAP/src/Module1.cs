@@ -5,73 +5,70 @@ using System.Linq;
 using System.Xml.Linq;
 namespace XMLOUTtoFEMAP
 {
-    [StandardModule()]
-    sealed partial class Module1
+    static class Module1
     {
 
         private static string DNAME;
         private static femap.model FE;
 
-        [System.Runtime.CompilerServices.MethodImpl(System.Runtime.CompilerServices.MethodImplOptions.NoInlining | System.Runtime.CompilerServices.MethodImplOptions.NoOptimization)]
         [STAThread()]
         public static void Main(string[] CmdArgs)
         {
             string DirName;
-            int SoP;
+            int FolderSource;
             string Option1 = "";
 
-            int i, k;
+            int FileNo, Mode;
             string URL = "";
 
-            XNamespace ns = XNamespace.Get("");
-            XName FileName = ns.GetName("OUTFILE");
-            XName FileNO = ns.GetName("FNO");
-            XName T1 = ns.GetName("Time");
-            XName EOUT1 = ns.GetName("EOUT");
-            XName CRP = ns.GetName("クリープ解析");
-            XName ST = ns.GetName("解析ステージ");
-            XName EL = ns.GetName("部材番号");
-            XName ST_NO = ns.GetName("ST_NO");
-            XName XMLName = ns.GetName("XML");
+            XName OutFile = "OUTFILE";
+            XName FileNO = "FNO";
+            XName Time = "Time";
+            XName EOUT = "EOUT";
+            XName CRP = "クリープ解析";
+            XName ST = "解析ステージ";
+            XName EL = "部材番号";
+            XName ST_NO = "ST_NO";
+            XName XMLName = "XML";
 
-            k = -1;
-            i = -1;
+            Mode = -1;
+            FileNo = -1;
             foreach (string arg in CmdArgs)
             {
                 if (arg.Trim() == "/out")
                 {
                     // A free file number is reserved here and opened once the following argument
-                    // supplies the path; i stays -1 if "/out" is never given.
-                    i = FileSystem.FreeFile();
-                    k = 1;
+                    // supplies the path; FileNo stays -1 if "/out" is never given.
+                    FileNo = FileSystem.FreeFile();
+                    Mode = 1;
                 }
                 else if (arg.Trim() == "/xml")
                 {
-                    k = 2;
+                    Mode = 2;
                 }
                 else if (arg.Trim() == "/No_MSG")
                 {
                     Option1 = "No_MSG";
                 }
-                else if (k == 1)
+                else if (Mode == 1)
                 {
                     DNAME = arg;
                     URL = DNAME;
-                    FileSystem.FileOpen(i, DNAME, OpenMode.Input, OpenAccess.Default, OpenShare.Default, -1);
-                    k = -1;
+                    FileSystem.FileOpen(FileNo, DNAME, OpenMode.Input, OpenAccess.Default, OpenShare.Default, -1);
+                    Mode = -1;
                 }
-                else if (k == 2)
+                else if (Mode == 2)
                 {
                     URL = arg;
-                    k = -1;
+                    Mode = -1;
                 }
                 else if (arg.Trim() == "/RUN8")
                 {
-                    k = 8;
+                    Mode = 8;
                 }
                 else if (arg.Trim() == "/XMLtoNAS")
                 {
-                    k = 18;
+                    Mode = 18;
                 }
                 else
                 {
@@ -82,10 +79,10 @@ namespace XMLOUTtoFEMAP
             // Attaches to the FEMAP instance that is already running; every later step writes into
             // its current model.
             FE = (femap.model)Interaction.GetObject(null, "femap.model");
-            SoP = 0;
+            FolderSource = 0;
             if (URL == "")
             {
-                if (k == 18)
+                if (Mode == 18)
                 {
                     var f = new System.Windows.Forms.OpenFileDialog();
                     f.FileName = "default.xml";
@@ -120,10 +117,10 @@ namespace XMLOUTtoFEMAP
                     if (d.ShowDialog() == System.Windows.Forms.DialogResult.OK)
                     {
                         URL = d.SelectedPath;
-                        // SoP 2 marks that the folder came from the dialog, so the run-8 branch
-                        // reads results from it instead of deriving the folder from the model
+                        // FolderSource 2 marks that the folder came from the dialog, so the run-8
+                        // branch reads results from it instead of deriving the folder from the model
                         // name.
-                        SoP = 2;
+                        FolderSource = 2;
                     }
                     else
                     {
@@ -133,7 +130,7 @@ namespace XMLOUTtoFEMAP
             }
             else
             {
-                if (k == 18)
+                if (Mode == 18)
                 {
                     // A workbook path is mapped to the XML of the same name, which the converter
                     // turns into a ".nas" deck beside it.
@@ -143,7 +140,7 @@ namespace XMLOUTtoFEMAP
                     r.Close();
                 }
             }
-            if (k != 18)
+            if (Mode != 18)
             {
                 if (Option1 == "")
                 {
@@ -160,12 +157,12 @@ namespace XMLOUTtoFEMAP
 
                 }
             }
-            if (k == 8)
+            if (Mode == 8)
             {
                 // Only lowercase ".mod" is removed here; the uppercase form is removed below when
                 // the folder was not chosen.
                 DirName = FE.ModelName.Replace(".mod", "");
-                if (SoP == 2)
+                if (FolderSource == 2)
                 {
                     DirName = URL;
                 }
@@ -176,7 +173,7 @@ namespace XMLOUTtoFEMAP
 
                 var fo = XElement.Load(DirName + @"\FOUT.xml");
                 int tcol = 0;
-                foreach (var n in fo.Elements(FileName))
+                foreach (var n in fo.Elements(OutFile))
                 {
                     string NeuName = DirName + @"\" + (string)n.Element(FileNO);
                     // Each neutral file read creates a new output set, which becomes the active
@@ -188,19 +185,19 @@ namespace XMLOUTtoFEMAP
                     var OutS = FE.feOutputSet;
                     OutS.Get(OutS.Active);
 
-                    OutS.title = "Time : " + n.Attribute(T1).Value;
+                    OutS.title = "Time : " + n.Attribute(Time).Value;
 
                     // The set value holds the time as a number so sets can be ordered by time; a
                     // non-numeric Time attribute throws.
-                    OutS.Value = Conversions.ToDouble(n.Attribute(T1).Value);
+                    OutS.Value = Conversions.ToDouble(n.Attribute(Time).Value);
                     OutS.Put(OutS.ID);
 
-                    if (n.Elements(EOUT1).Any())
+                    if (n.Elements(EOUT).Any())
                     {
                         int i0 = OutS.ID;
                         var OutD = FE.feOutput;
                         CSVDATAClass CSV1 = new CSVDATAClass();
-                        CSV1.CSVNAME = DirName + @"\" + (string)n.Element(EOUT1);
+                        CSV1.CSVNAME = DirName + @"\" + (string)n.Element(EOUT);
                         CSV1.CSVREAD();
 
                         // Row 1 is the header; column 1 of each later row holds the element ID and
@@ -308,12 +305,12 @@ namespace XMLOUTtoFEMAP
                 }
             }
 
-            else if (k == 18)
+            else if (Mode == 18)
             {
-                string lcREST = System.IO.Path.ChangeExtension(URL, ".nas");
+                string NasFile = System.IO.Path.ChangeExtension(URL, ".nas");
 
                 // Imports the deck produced earlier from the chosen XML by the converter.
-                FE.feFileReadNastran(1, lcREST);
+                FE.feFileReadNastran(1, NasFile);
                 XElement XD = XElement.Load(URL);
                 // Stage groups are built only when the model contains a creep analysis section.
                 if (XD.Descendants(CRP).Any())
@@ -337,9 +334,9 @@ namespace XMLOUTtoFEMAP
             }
             else
             {
-                if (i != -1)
+                if (FileNo != -1)
                 {
-                    RTRItoFEMAP(i);
+                    RTRItoFEMAP(FileNo);
 
                 }
                 else if (URL != "")
@@ -349,11 +346,11 @@ namespace XMLOUTtoFEMAP
                     if (System.IO.File.Exists(System.IO.Path.Combine(URL, "FOUT.xml")))
                     {
                         XElement FO = XElement.Load(URL + @"\FOUT.xml");
-                        foreach (var n in FO.Elements(FileName))
+                        foreach (var n in FO.Elements(OutFile))
                         {
                             Console.WriteLine((string)n.Element(XMLName) + "を書き込んでいます");
                             // The listed file lies in the result folder, beside FOUT.xml.
-                            XMLOUTtoFEMAP(System.IO.Path.Combine(URL, System.IO.Path.GetFileName((string)n.Element(XMLName))), (string)n.Attribute(T1));
+                            XMLOUTtoFEMAP(System.IO.Path.Combine(URL, System.IO.Path.GetFileName((string)n.Element(XMLName))), (string)n.Attribute(Time));
                         }
                         Console.WriteLine(" FEMAPへの結果書き込みが終了しました。");
                     }
