@@ -18,14 +18,10 @@ Public Class CSVtoXMLClass1
     ''' loaded document before CALC1 runs.
     ''' </summary>
     Public Sub New()
-        Dim ns As XNamespace = ""
-        Dim NS1 As XName = ns.GetName("ROOT")
-
-        Dim doc As New XDocument(
+        XFILE = New XDocument(
             New XDeclaration("1.0", "Shift_JIS", Nothing),
-            New XElement(NS1)
+            New XElement("ROOT")
         )
-        XFILE = doc
 
     End Sub
 

@@ -5,19 +5,19 @@ Imports System.IO
 ''' </summary>
 Module Module1
 
-    Private XX As New Hashtable
+    Private Instances As New Hashtable
     ''' <summary>
     ''' Instances are kept by an integer key, and Main only uses key 11.
     ''' </summary>
     Public Property CSVtoXMLClass1(ByVal i As Integer) As CSVtoXMLClass1
         Get
-            Return XX(i)
+            Return Instances(i)
         End Get
         Set(ByVal value As CSVtoXMLClass1)
-            If Not XX.ContainsKey(i) Then
-                XX.Add(i, value)
+            If Not Instances.ContainsKey(i) Then
+                Instances.Add(i, value)
             Else
-                XX(i) = value
+                Instances(i) = value
             End If
         End Set
     End Property

@@ -9,14 +9,9 @@ Public Class NCXML_BUNKATU_Class
     Public XMLFILENAME As String
     Sub RUN1()
         Dim XDOC1 As XDocument
-        Dim X1 As XDocument
-        Dim ns As XNamespace = ""
-        Dim NS1 As XName = ns.GetName("ROOT")
-        Dim NS2 As XName = ns.GetName("マーク_Attribute")
         Dim XRESULT As XDocument = New XDocument( _
             New XDeclaration("1.0", "Shift_JIS", Nothing), _
-            New XElement(NS1))
-        X1 = XRESULT
+            New XElement("ROOT"))
         XDOC1 = XDocument.Load(XMLFILENAME)
         Dim XITEM1 As XElement
         Dim XITEM2 As XElement
@@ -49,7 +44,7 @@ Public Class NCXML_BUNKATU_Class
             Next
             For Each XITEM4 In XITEM1.Elements
                 ' CNT is the number of marked entries. A child with no marks produces no copies.
-                CNT = XITEM4.Elements(NS2).Count()
+                CNT = XITEM4.Elements("マーク_Attribute").Count()
                 For SPOS = 1 To CNT
                     XITEM5 = New XElement(XITEM4.Name, "")
                     For Each XITEM6 In XITEM4.Elements
@@ -153,11 +148,11 @@ Public Class NCXML_BUNKATU_Class
                     XITEM2.Add(XITEM5)
                 Next
             Next
-            X1.Root.Add(XITEM2)
+            XRESULT.Root.Add(XITEM2)
         Next
 
         ' Every ".xml" in the path is replaced, so "data.xml" is written as "data_NC.xml".
-        X1.Save(XMLFILENAME.Replace(".xml", "_NC.xml"))
+        XRESULT.Save(XMLFILENAME.Replace(".xml", "_NC.xml"))
 
     End Sub
 End Class
