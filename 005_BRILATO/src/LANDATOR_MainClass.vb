@@ -81,17 +81,17 @@ Public Class LANDATOR_MainClass
                     LISTR(LICOUNT).LOADS = LOAD_S
                     ' The first structure with a matching ST_NO wins; EMclear runs only on a
                     ' match, and STRS stays unset if nothing matches.
-                    For Each STR_NO In STR_S
-                        If STR_NO.STR_NO = STP.ST_NO Then
-                            LISTR(LICOUNT).STRS = STR_NO
+                    For Each STR1X In STR_S
+                        If STR1X.STR_NO = STP.ST_NO Then
+                            LISTR(LICOUNT).STRS = STR1X
                             LISTR(LICOUNT).EMclear()
                             LISTR(LICOUNT).DBEAMclear()
                             Exit For
                         End If
                     Next
-                    For Each SPC_NO In SPC_S
-                        If SPC_NO.SPC_NO = STP.SPC_NO Then
-                            LISTR(LICOUNT).SPCX1 = SPC_NO
+                    For Each SPC1X In SPC_S
+                        If SPC1X.SPC_NO = STP.SPC_NO Then
+                            LISTR(LICOUNT).SPCX1 = SPC1X
                             Exit For
                         End If
                     Next
@@ -223,15 +223,15 @@ Public Class LANDATOR_MainClass
                 NSTR1.STR1.CONT = ACONT1.NoCONT
                 NSTR1.STR1.LOADS = LOAD_S
                 For Each STP In ACONT1.StCase
-                    For Each STR_NO In STR_S
-                        If STR_NO.STR_NO = STP.ST_NO Then
-                            NSTR1.STR1.STRS = STR_NO
+                    For Each STR1X In STR_S
+                        If STR1X.STR_NO = STP.ST_NO Then
+                            NSTR1.STR1.STRS = STR1X
                             Exit For
                         End If
                     Next
-                    For Each SPC_NO In SPC_S
-                        If SPC_NO.SPC_NO = STP.SPC_NO Then
-                            NSTR1.STR1.SPCX1 = SPC_NO
+                    For Each SPC1X In SPC_S
+                        If SPC1X.SPC_NO = STP.SPC_NO Then
+                            NSTR1.STR1.SPCX1 = SPC1X
                             Exit For
                         End If
                     Next

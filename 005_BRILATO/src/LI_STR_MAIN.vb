@@ -595,14 +595,7 @@ Partial Public Class LI_STR
         Dim DD1() As Double
         Dim xe1 As XElement
         Dim EL As ELM
-        Dim xe As XElement
-        Dim xnm As XName
-        Dim nx As XNamespace = XNamespace.Get("")
-        xnm = nx.GetName("初期変位")
-        Dim xnm1 As XName = nx.GetName("DBEAM")
-        xe = New XElement(xnm)
-        xe.Add("")
-        Dim xroot As XElement = xe
+        Dim xroot As New XElement("初期変位", "")
         For Each EL In STRS.ELM_Hash.Values
             NE = EL.GN.Count * EL.IFREE
             If EL.ETYPE = "CBAR" Then
@@ -613,9 +606,7 @@ Partial Public Class LI_STR
                 ReDim DD1(NE)
             End If
 
-            xe = New XElement(xnm1)
-            xe.Add("")
-            xe1 = xe
+            xe1 = New XElement("DBEAM", "")
             TEU = EL.TEU
             xe1.Add(New XAttribute("E_NO", EL.E_NO))
             For J = 1 To NE

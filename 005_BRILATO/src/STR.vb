@@ -208,7 +208,7 @@ Partial Public Class STR
                     ElseIf B.Name = "PBUSH" And B.Attributes.Count > 1 Then
                         Dim py As New PBUSH
                         py.PRO_NO = CInt(B.@PRO_NO)
-                        py.TITLE = CStr(B.@タイトル)
+                        py.TITLE = B.@タイトル
 
                         py.K1 = CDbl(B.@K1)
                         py.K2 = CDbl(B.@K2)
@@ -223,7 +223,7 @@ Partial Public Class STR
                         Dim py As New PSHELL
                         py.PRO_NO = CInt(B.@PRO_NO)
                         py.MAT_NO = CInt(B.@MAT_NO)
-                        py.TITLE = CStr(B.@タイトル)
+                        py.TITLE = B.@タイトル
                         py.T = CDbl(B.@T)
                         PSHELL(py.PRO_NO) = py
 
@@ -264,7 +264,7 @@ Partial Public Class STR
                         py.X = CType(B.@X, Double)
                         py.Y = CType(B.@Y, Double)
                         py.Z = CType(B.@Z, Double)
-                        py.PS = CType(B.@PS, String)
+                        py.PS = B.@PS
 
                         '       　局所座標系のない場合には、0と代入
                         If B.@CD Is Nothing OrElse B.@CD.Trim = "" Then
@@ -300,7 +300,7 @@ Partial Public Class STR
                         ' counts.
                         If Not B.@ETYPE = "tmp" Then
                             Dim py As New ELM
-                            py.ETYPE = CStr(B.@ETYPE)
+                            py.ETYPE = B.@ETYPE
                             py.E_NO = CType(B.@E_NO, Integer)
                             py.PRO_NO = CType(B.@PRO_NO, Integer)
 

@@ -185,10 +185,6 @@ Public Class TOMSKY
         ' by the added length. Example: NM = 3, diagonal only, INDSET(3,1) gives INDEX1(3) = 1 and
         ' INDEX2(3) = 5.
         If INDEX1(i) > j Then
-            '
-            Dim n As Integer
-            '
-            n = INDEX2(NM) + 1
             For k = i To NM
                 INDEX2(k) = INDEX2(k) + INDEX1(i) - j
             Next

@@ -46,9 +46,7 @@ Public Class SPCSpectrum
 #Region "Read"
     Public Sub XMLREAD(M2 As XElement)
         ' <SPDATA T_No="1" U="1.3825253325407562" Ud="-1.5679030704390826" Udd="2.22356731670249" />
-        Dim a As XNamespace = ""
-        Dim spf As XName = a + "SPDATA" 'xy.Name
-        Dim T_NO As XName = a + "T_NO" : Dim U As XName = a + "U" : Dim Ud As XName = a + "Ud" : Dim Udd As XName = a + "Udd"
+        Dim spf As XName = "SPDATA"
         ' NP is counted before the loop so it equals the number of SPDATA elements, and the same
         ' count is shared by all three tables.
         FU.NP = (From el In M2.Elements Where el.Name = spf).Count
@@ -57,10 +55,10 @@ Public Class SPCSpectrum
         FU.IHOK = 11 : FUd.IHOK = 1 : FUdd.IHOK = 1
         Dim J As Integer = 0
         For Each XY In M2.Elements
-            If XY.Name = a + "NOD" Then
+            If XY.Name = "NOD" Then
                 ' Integer.Parse throws if the NOD or FRE text is not an integer.
                 NOD.Add(Integer.Parse(XY.Value))
-            ElseIf XY.Name = a + "FRE" Then
+            ElseIf XY.Name = "FRE" Then
                 FRE.Add(Integer.Parse(XY.Value))
             ElseIf XY.Name = spf Then
                 ' J is raised before storing, so points fill indices 1 to NP.
