@@ -41,11 +41,11 @@ Module Module1
             End If
 
             My.Computer.FileSystem.CopyFile(CmdArgs(1) & ".xlsx", fiA.FullName)
-            Dim obj As XlsxToCSVClass = New XlsxToCSVClass()
+            Dim XL As XlsxToCSVClass = New XlsxToCSVClass()
 
-            obj.XLSX_FILE_NAME = fiA.FullName
-            obj.OUT_FILE_NAME = CmdArgs(1) & ".csv"
-            obj.CSVMAKE()
+            XL.XLSX_FILE_NAME = fiA.FullName
+            XL.OUT_FILE_NAME = CmdArgs(1) & ".csv"
+            XL.CSVMAKE()
 
             ' A third argument /to_xml also turns the CSV into XML.
             If CmdArgs.Length > 2 AndAlso CmdArgs(2) = "/to_xml" Then
