@@ -82,7 +82,7 @@ Public Class Form1
     ''' any nonzero exit code.
     ''' </summary>
     Public Function XLSXtoCSVtoXML() As Boolean
-        Dim flag As Boolean = True
+        Dim converted As Boolean = True
         ' Combined, not joined with "\": Mono finds the converter's libraries beside it only then.
         Dim commandline As String = IO.Path.Combine(Application.StartupPath, "CSVtoXMLforJR.exe")    'DOS窓でコマンドを入力してくれるアプリの絶対パスを指定
 
@@ -106,11 +106,11 @@ Public Class Form1
         ' A nonzero exit code replaces the converter's output with an error message.
         If myProcess.ExitCode <> 0 Then
             TextBox2.Text = "データファイルに誤りがあります!!!"
-            flag = False
+            converted = False
         End If
 
         myProcess.Close()
-        Return flag
+        Return converted
     End Function
 
 
